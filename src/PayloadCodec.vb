@@ -1,4 +1,4 @@
-Module PayloadCodec
+Public Module PayloadCodec
     Public Const ShortPayloadLength As Integer = &H5A
     Public Const HeaderLength As Integer = 6
     Public Const ExtendedLength As Integer = 21
@@ -134,7 +134,7 @@ Module PayloadCodec
     'returns non-delimited contents of msg in rStr on success, or "" on failure
     Function TryExtractPayload(ByVal msg As String, ByVal LeadID As String, ByRef rStr As String) As Boolean
         rStr = ""
-        If Mid(msg, 1, 2) <> "" Then Return False
+        If Mid(msg, 1, 2) = "" Then Return False
 
         If Mid(msg, 3, 2) <> "32" Then Return False
 
