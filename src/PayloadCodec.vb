@@ -47,7 +47,7 @@ Public Module PayloadCodec
     Public DefaultPassword As String
     Public StatusText As String
 
-    Public Declare Function GetTickCount Lib "kernel32" () As Long
+    Public Declare Function GetTickCount Lib "kernel32" () As UInteger
 
     ' ===========================================================
     '                           CHECKSUMS
@@ -245,12 +245,13 @@ Public Module PayloadCodec
     End Sub
 
     '----------------------------------------------------------------
-    ' Waits for the given number of milliseconds
+    ' Waits for the given number of milliseconds, counting the ticks
+    ' modulo 2^32 as the tick count wraps
     '----------------------------------------------------------------
     Sub WaitMilliseconds(ByVal ms As Long)
-        Dim endTick As Long = GetTickCount() + ms
+        Dim startTick As Long = GetTickCount()
         Do
-        Loop While GetTickCount() <= endTick
+        Loop While (GetTickCount() - startTick + &H100000000L) Mod &H100000000L <= ms
     End Sub
 
     '----------------------------------------------------------------
@@ -313,7 +314,7 @@ Public Module PayloadCodec
             ByVal [Find] As String) As Integer
         'counts how many time Find occurs inside Source.
 
-        If Len(Source) = 0 Then Return 0
+        If Len(Source) = 0 Or Len([Find]) = 0 Then Return 0
 
         Dim startindex, Position As Integer
         Dim Num As Integer
@@ -409,9 +410,9 @@ Public Module PayloadCodec
     '================================================================
     ' Name: FIND WHERE A VARIABLE IS IN MEMORY
     '================================================================
-    Function GetPinnedAddress(ByVal e As Object) As Integer
+    Function GetPinnedAddress(ByVal e As Object) As Long
         Dim gc As System.Runtime.InteropServices.GCHandle = System.Runtime.InteropServices.GCHandle.Alloc(e, System.Runtime.InteropServices.GCHandleType.Pinned)
-        Dim addr As Integer = gc.AddrOfPinnedObject().ToInt32
+        Dim addr As Long = gc.AddrOfPinnedObject().ToInt64
         gc.Free()
         Return addr
     End Function
@@ -462,9 +463,9 @@ Public Module PayloadCodec
     '----------------------------------------------------------------
     Sub SleepWithEvents(ByVal seconds As Integer)
         Dim endTime As Double
-        Dim startTime As Double = DateAndTime.Timer
+        Dim startTime As Double = Stopwatch.GetTimestamp() / Stopwatch.Frequency
         endTime = startTime + seconds
-        Do While DateAndTime.Timer < endTime
+        Do While Stopwatch.GetTimestamp() / Stopwatch.Frequency < endTime
             Application.DoEvents()
         Loop
     End Sub

@@ -117,11 +117,12 @@ Public Class PayloadCodecTests
         Assert.False(BytesEqual(src, 0, 2, dst, 2))
     End Sub
 
-    'job 7: occurrences are counted, an empty source has none
+    'job 7: occurrences are counted, an empty source or string to find has none
     <Fact>
     Public Sub CountsOccurrences()
         Assert.Equal(2, InStrOccurs("abcabc", "bc"))
         Assert.Equal(0, InStrOccurs("", "bc"))
+        Assert.Equal(0, InStrOccurs("abc", ""))
     End Sub
 
     'job 8: RC4 under a key, and twice under the default pass phrase gives the text back
@@ -145,13 +146,13 @@ Public Class PayloadCodecTests
         Assert.True(watch.ElapsedMilliseconds >= 1000)
     End Sub
 
-    'job 10: the address is that of the pinned array
+    'job 10: the address is the whole address of the pinned array, above 4 GB too
     <Fact>
     Public Sub FindsPinnedAddress()
         Dim data(15) As Byte
         Dim pin As Runtime.InteropServices.GCHandle = Runtime.InteropServices.GCHandle.Alloc(data, Runtime.InteropServices.GCHandleType.Pinned)
         Try
-            Assert.Equal(BitConverter.ToInt32(BitConverter.GetBytes(pin.AddrOfPinnedObject().ToInt64()), 0), GetPinnedAddress(data))
+            Assert.Equal(pin.AddrOfPinnedObject().ToInt64(), GetPinnedAddress(data))
         Finally
             pin.Free()
         End Try
