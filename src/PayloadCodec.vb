@@ -65,8 +65,6 @@ Public Module PayloadCodec
         ChkSum = ChkSum << 3
         ChkSum = ChkSum + (Convert.ToInt16(Mid(msg, 1, 2), 16) >> 5)
 
-        Dim Count As Integer = Convert.ToInt16(Mid(msg, 1, 2), 16) And &H1F '31
-
         If ChkSum = ModelCodeOne Then
             Return True
         ElseIf ChkSum = ModelCodeTwo Then
@@ -273,7 +271,6 @@ Public Module PayloadCodec
     '=================================================================
     Function ToHexString(ByVal s As String, Optional ByVal x As String = ":") As String
 
-        Dim rstr As String = ""
         Dim i As Integer
         Dim r As String = ""
         For i = 1 To Len(s)
@@ -305,9 +302,7 @@ Public Module PayloadCodec
     End Function
 
     Function ByteToHex(ByVal data As Byte) As String
-        Dim temp As String
-        temp = Right("00" & Hex(data), 2)
-        Return temp
+        Return Right("00" & Hex(data), 2)
     End Function
     '==================================================================================================================
     Public Function InStrOccurs(ByVal Source As String, _
@@ -347,7 +342,6 @@ Public Module PayloadCodec
         Dim x As Long
         Dim y As Byte
         Dim i, j As Integer
-        Dim fval As Object
         Rc4Transform = ""
 
         For x = 1 To Len(phrase)
@@ -363,9 +357,6 @@ Public Module PayloadCodec
             y = Asc(Mid(phrase, x, 1)) Xor k
             Rc4Transform = Rc4Transform & Chr(y)
         Next
-
-        fval = Rc4Transform
-        Return fval
 
     End Function
 
@@ -403,8 +394,7 @@ Public Module PayloadCodec
     '=================================================================================================================
     Function DecryptWithKey(ByVal Plain As String, ByVal Key1 As String) As String
         InitRc4State(Key1)
-        Dim result As String = Rc4Transform(Plain)
-        Return result
+        Return Rc4Transform(Plain)
     End Function
 
     '================================================================
