@@ -60,14 +60,14 @@ Public Module PayloadCodec
 
     'reads the model code from the first two bytes of the message
     'returns true if the code is one of the known model codes
-    Function TryReadModelCode(ByVal msg As String, ByRef ChkSum As Integer) As Boolean
-        ChkSum = Convert.ToInt16(Mid(msg, 3, 2), 16)
-        ChkSum = ChkSum << 3
-        ChkSum = ChkSum + (Convert.ToInt16(Mid(msg, 1, 2), 16) >> 5)
+    Function TryReadModelCode(ByVal msg As String, ByRef ModelCode As Integer) As Boolean
+        ModelCode = Convert.ToInt16(Mid(msg, 3, 2), 16)
+        ModelCode = ModelCode << 3
+        ModelCode = ModelCode + (Convert.ToInt16(Mid(msg, 1, 2), 16) >> 5)
 
-        If ChkSum = ModelCodeOne Then
+        If ModelCode = ModelCodeOne Then
             Return True
-        ElseIf ChkSum = ModelCodeTwo Then
+        ElseIf ModelCode = ModelCodeTwo Then
             Return True
         Else
             Return False
@@ -75,10 +75,10 @@ Public Module PayloadCodec
     End Function
 
     'Returns the Bit Value for the given model code
-    Function GetModelFlag(ByVal ChkSum As Integer) As Long
-        If ChkSum = ModelCodeOne Then
+    Function GetModelFlag(ByVal ModelCode As Integer) As Long
+        If ModelCode = ModelCodeOne Then
             Return ModelCodeOneFlag
-        ElseIf ChkSum = ModelCodeTwo Then
+        ElseIf ModelCode = ModelCodeTwo Then
             Return ModelCodeTwoFlag
         Else
             Return 0
@@ -337,14 +337,14 @@ Public Module PayloadCodec
     '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
     '****
     '++encrypt  pass_phrase++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-    Function Rc4Transform(ByVal phrase As Object) As Object
+    Function Rc4Transform(ByVal text As Object) As Object
 
         Dim x As Long
         Dim y As Byte
         Dim i, j As Integer
         Rc4Transform = ""
 
-        For x = 1 To Len(phrase)
+        For x = 1 To Len(text)
             Dim k, t As Integer
             i = (i + 1) Mod 256
 
@@ -354,7 +354,7 @@ Public Module PayloadCodec
             rc4State(j) = t
 
             k = rc4State((rc4State(i) + rc4State(j)) Mod 256)
-            y = Asc(Mid(phrase, x, 1)) Xor k
+            y = Asc(Mid(text, x, 1)) Xor k
             Rc4Transform = Rc4Transform & Chr(y)
         Next
 
@@ -410,9 +410,9 @@ Public Module PayloadCodec
     '================================================================
     '****************************************************************
     '================================================================
-    Function MixByte(ByVal src As Byte, ByVal poly As Byte) As Byte
+    Function MixByte(ByVal src As Byte, ByVal data As Byte) As Byte
         Dim x As Byte
-        x = (poly Xor src) And &HFF
+        x = (data Xor src) And &HFF
 
         src = 0
         If ((x And &H1) <> 0) Then src = src Xor &H5E
@@ -427,13 +427,13 @@ Public Module PayloadCodec
     End Function
     '==================================================================================================================
     Function ComputeMixChecksum(ByVal data() As Byte, ByVal n As Integer) As Byte
-        Dim poly As Byte = 0
+        Dim crc As Byte = 0
         Dim i As Integer
 
         For i = 0 To n - 1
-            poly = MixByte(poly, data(i))
+            crc = MixByte(crc, data(i))
         Next
-        Return poly
+        Return crc
     End Function
 
     '----------------------------------------------------------------
@@ -464,10 +464,10 @@ Public Module PayloadCodec
         Public Address As Long
         Public ModelCode As Integer
         Public RawHex As String
-        Public DecodedHex As String
+        Public ChecksumHex As String
 
         Friend Sub UpdateChecksum()
-            DecodedHex = ComputeHexChecksum(RawHex)
+            ChecksumHex = ComputeHexChecksum(RawHex)
         End Sub
     End Structure
 
